@@ -1335,7 +1335,6 @@ Public Class XQuery
 
             cnNwind.Open()
             Dim xrSource As XmlReader = cmNwind.ExecuteXmlReader()
-            cnNwind.Close()
             Dim strFilePath As String = Application.StartupPath & _
                 "\" & strColName & "SchemaColl.xsd"
 

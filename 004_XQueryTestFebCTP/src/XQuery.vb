@@ -1388,7 +1388,6 @@ Public Class XQuery
             cmNwind.CommandText = strSelect
             cnNwind.Open()
             xrd = cmNwind.ExecuteXmlReader()
-            cnNwind.Close()
             strFile = Application.StartupPath _
                 & "\" & strColName & "SchemaColl.xsd"
             ' Save the schema to a file

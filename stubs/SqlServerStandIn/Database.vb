@@ -304,7 +304,7 @@ Public Class Database
         End If
         Dim alSchemas As New List(Of String)
         Try
-            Dim settings As New XmlReaderSettings With {.ConformanceLevel = ConformanceLevel.Fragment, .IgnoreComments = True}
+            Dim settings As New XmlReaderSettings With {.ConformanceLevel = ConformanceLevel.Fragment, .IgnoreComments = True, .IgnoreWhitespace = True}
             Using r As XmlReader = XmlReader.Create(New StringReader(strSchemas), settings)
                 r.MoveToContent()
                 While Not r.EOF

@@ -236,6 +236,7 @@ End Class
 ''' </summary>
 Public Class TokenWriter
 
+    Private Const PLP_CHUNK As Integer = 2000
     Private ReadOnly ms As New MemoryStream
     Private ReadOnly bw As New BinaryWriter(ms)
 
@@ -348,10 +349,11 @@ Public Class TokenWriter
                     Else
                         Dim data() As Byte = Encoding.Unicode.GetBytes(CStr(value))
                         bw.Write(CULng(data.Length))
-                        If data.Length > 0 Then
-                            bw.Write(data.Length)
-                            bw.Write(data)
-                        End If
+                        For intOffset As Integer = 0 To data.Length - 1 Step PLP_CHUNK
+                            Dim intChunk As Integer = Math.Min(PLP_CHUNK, data.Length - intOffset)
+                            bw.Write(intChunk)
+                            bw.Write(data, intOffset, intChunk)
+                        Next
                         bw.Write(0)
                     End If
             End Select
