@@ -330,7 +330,7 @@ Public Class XQuery
                     End If
                     rdr.Close()
                 Catch ex As Exception
-                    chkOrderXML1Schema.Checked = False
+                    If intCount = 2 Then chkOrderXML2Schema.Checked = False Else chkOrderXML1Schema.Checked = False
                 Finally
                     blnBypassHandler = False
                     If rdr IsNot Nothing Then rdr.Close()
