@@ -3,6 +3,7 @@ Imports System.Diagnostics
 Imports System.IO
 Imports System.Net.Sockets
 Imports System.Reflection
+Imports System.Text.RegularExpressions
 
 ''' <summary>
 ''' Starts the SQL Server stand-in on port 11533 for the XQuery programs' tests, and stops it after
@@ -165,6 +166,60 @@ Public MustInherit Class XQueryFormTests
         Check("chkBytes", False)
         Assert.Equal("Rows:", Text("lblRows"))
         Assert.Equal("16", Text("txtRows"))
+    End Sub
+
+    ''' <summary>
+    ''' Fills both columns, picks the sample and runs Execute XQuery Expression.
+    ''' </summary>
+    Private Function ExecuteSample(ByVal strSample As String) As String
+        Click("btnFillOrderXML1")
+        Click("btnFillOrderXML2")
+        Ctl(Of RadioButton)(strSample).Checked = True
+        Click("btnExecuteOrders")
+        Assert.Empty(alMessages)
+        Return Text("txtOrdersXQResult")
+    End Function
+
+    <Fact>
+    Public Sub Sample1ReturnsTheOrdersShippedToUSA()
+        Dim strResult As String = ExecuteSample("rbXQuery1")
+        Assert.Equal("9", Text("txtRows"))
+        Assert.Equal(9, Regex.Matches(strResult, "<ShipCountry>USA</ShipCountry>").Count)
+        Assert.Equal(9, Regex.Matches(strResult, "<Order>").Count)
+    End Sub
+
+    <Fact>
+    Public Sub Sample2JoinsCustomersInTheDateRange()
+        Dim strResult As String = ExecuteSample("rbXQuery2")
+        ' Orders 7003 (1996-07-10) to 7013 (1997-07-10)
+        Assert.Equal("11", Text("txtRows"))
+        Assert.DoesNotContain("<SalesOrderNum>7002</SalesOrderNum>", strResult)
+        Assert.DoesNotContain("<SalesOrderNum>7014</SalesOrderNum>", strResult)
+        ' 7003's customer has no fax, 7005's has one
+        Assert.Matches("<SalesOrderNum>7003</SalesOrderNum>\s*<Name>Cedar Hollow Market</Name>\s*" & _
+            "<ShipPhone>\(208\) 555-0178</ShipPhone>\s*</SalesOrder>", strResult)
+        Assert.Matches("<SalesOrderNum>7005</SalesOrderNum>\s*<Name>Prairie Grocers</Name>\s*" & _
+            "<ShipPhone>\(402\) 555-0111</ShipPhone>\s*<ShipFax>\(402\) 555-0112</ShipFax>", strResult)
+    End Sub
+
+    <Fact>
+    Public Sub Sample3AddsUpTheLineItems()
+        Dim strResult As String = ExecuteSample("rbXQuery3")
+        Assert.Equal("16", Text("txtRows"))
+        ' 7005: 126.00 + 133.45 + 59.29 = 318.74, average 106.25
+        Assert.Matches("<SalesOrderNum>7005</SalesOrderNum>\s*<SalesOrderDate>[^<]*</SalesOrderDate>\s*" & _
+            "<LineItemsCount>3</LineItemsCount>\s*<LineItemsValue>\$319</LineItemsValue>\s*" & _
+            "<LineItemsAverage>\$106</LineItemsAverage>", strResult)
+    End Sub
+
+    <Fact>
+    Public Sub BadXQueryShowsItsError()
+        Click("btnFillOrderXML1")
+        Click("btnFillOrderXML2")
+        Ctl(Of RadioButton)("rbXQueryClear").Checked = True
+        Ctl(Of TextBox)("txtOrderSQL").Text = "SELECT OrderXML1.query('/Order[') FROM Orders"
+        Click("btnExecuteOrders")
+        Assert.StartsWith("XQuery [OrderXML1.query()]:", Text("txtOrdersXQResult"))
     End Sub
 
 End Class

@@ -116,6 +116,8 @@ Public Class Database
             Case "money" : Return Decimal.Parse(s, ci)
             Case "real" : Return Single.Parse(s, ci)
             Case "datetime" : Return DateTime.Parse(s, ci)
+            Case "float" : Return Double.Parse(s, ci)
+            Case "bit" : Return s = "1" OrElse s = "true"
             Case Else : Return s
         End Select
     End Function
@@ -777,6 +779,9 @@ Public Class Database
             Return New TypedValue(ToXmlText(tv.Value, tv.SqlType), "nvarchar")
         End If
 
+        m = Regex.Match(s, "^((\w+\.)?\w+)\.(query|exist|value)\s*\((.*)\)$", RX)
+        If m.Success Then Return XmlMethod(m.Groups(1).Value, m.Groups(3).Value.ToLowerInvariant(), m.Groups(4).Value, rc, vars)
+
         m = Regex.Match(s, "^((\[[^\]]+\]|\w+)\.)?(\[[^\]]+\]|\w+)$")
         If m.Success Then
             Dim strCol As String = m.Groups(3).Value.Trim("["c, "]"c)
@@ -789,6 +794,54 @@ Public Class Database
         End If
 
         Throw New SqlError("The SQL Server stand-in doesn't know this expression: " & s)
+    End Function
+
+    ''' <summary>
+    ''' column.query('xquery') gives xml, column.exist('xquery') a bit, column.value('xquery',
+    ''' 'sql type') the singleton's value in that type; each is NULL where the column is.
+    ''' </summary>
+    Private Function XmlMethod(ByVal strColumn As String, ByVal strMethod As String, ByVal strArgs As String, _
+        ByVal rc As RowContext, ByVal vars As Dictionary(Of String, TypedValue)) As TypedValue
+        Dim alArgs As List(Of String) = SqlText.SplitTopLevel(strArgs, ","c)
+        Dim strType As String = If(strMethod = "query", "xml", If(strMethod = "exist", "bit", "nvarchar"))
+        Dim mQuery As Match = Regex.Match(alArgs(0).Trim(), "^N?'(.*)'$", RX)
+        If Not mQuery.Success OrElse alArgs.Count <> If(strMethod = "value", 2, 1) Then
+            Throw New SqlError("Incorrect arguments for the xml data type method """ & strMethod & """.")
+        End If
+        If strMethod = "value" Then
+            Dim strSqlType As String = Regex.Match(alArgs(1).Trim(), "^N?'\s*(\w+)", RX).Groups(1).Value.ToLowerInvariant()
+            strType = If(New String() {"int", "bigint", "float", "datetime", "bit", "money"}.Contains(strSqlType), strSqlType, "nvarchar")
+        End If
+        Dim column As TypedValue = Evaluate(strColumn, rc, vars)
+        If column.SqlType <> "xml" Then Throw New SqlError("Cannot call methods on " & column.SqlType & ".")
+        If column.IsNull Then Return New TypedValue(DBNull.Value, strType)
+
+        Dim items As List(Of Object)
+        Try
+            items = XQueryEvaluator.Evaluate(mQuery.Groups(1).Value.Replace("''", "'"), CStr(column.Value), _
+                Function(strName As String)
+                    Dim tv As TypedValue = Evaluate(strName, rc, vars)
+                    Return If(tv.IsNull, Nothing, tv.Value)
+                End Function)
+        Catch ex As Exception When TypeOf ex Is XQueryError OrElse TypeOf ex Is XmlException
+            Throw New SqlError("XQuery [" & strColumn & "." & strMethod & "()]: " & ex.Message)
+        End Try
+
+        Select Case strMethod
+            Case "query" : Return New TypedValue(XQueryEvaluator.Serialize(items), "xml")
+            Case "exist" : Return New TypedValue(items.Count > 0, "bit")
+        End Select
+        If items.Count > 1 Then
+            Throw New SqlError("XQuery [" & strColumn & ".value()]: 'value()' requires a singleton (or empty sequence), found a sequence of " & _
+                items.Count & " items")
+        End If
+        If items.Count = 0 Then Return New TypedValue(DBNull.Value, strType)
+        Dim strText As String = XQueryEvaluator.AtomicText(items(0))
+        Try
+            Return New TypedValue(If(strType = "nvarchar", strText, ParseValue(strText, If(strType = "bigint", "int", strType))), strType)
+        Catch ex As FormatException
+            Throw New SqlError("Conversion failed when converting the value '" & strText & "' to data type " & strType & ".")
+        End Try
     End Function
 
 #End Region
