@@ -26,6 +26,8 @@ Public Class XQueryEvaluator
     Private Shared ReadOnly objEmpty As Object = XPath2Expression.Compile("()").Evaluate()
     Private ReadOnly nsManager As New XmlNamespaceManager(New NameTable())
     Private ReadOnly navDocument As XPathNavigator
+    ''' <summary>While set, the query is only parsed, as SQL Server does before it runs it.</summary>
+    Private blnParseOnly As Boolean
 
     Private Sub New(ByVal strXml As String)
         nsManager.AddNamespace("xs", "http://www.w3.org/2001/XMLSchema")
@@ -57,9 +59,14 @@ Public Class XQueryEvaluator
                 Return "$" & strVar
             End Function)
         Try
+            xq.blnParseOnly = True
+            xq.Eval(strBody, vars)
+            xq.blnParseOnly = False
             Return xq.Eval(strBody, vars)
         Catch ex As XPath2Exception
-            Throw New XQueryError(ex.Message)
+            ' A syntax error's message lists every token it expected: keep its first and last lines
+            Dim strLines() As String = ex.Message.Split(ControlChars.Lf)
+            Throw New XQueryError(strLines(0).Trim() & If(strLines.Length > 1, " " & strLines(strLines.Length - 1).Trim(), ""))
         End Try
     End Function
 
@@ -118,6 +125,7 @@ Public Class XQueryEvaluator
             Dim intReturn As Integer = FindTopLevel(s, "return", m.Length)
             If intReturn < 0 Then Throw New XQueryError("Syntax error: 'for' without 'return'")
             Dim items As New List(Of Object)
+            If blnParseOnly Then items.AddRange(Eval(s.Substring(intReturn + 6), vars))
             For Each item As Object In Eval(s.Substring(m.Length, intReturn - m.Length), vars)
                 Dim varsItem As New Dictionary(Of XmlQualifiedName, Object)(vars)
                 varsItem(New XmlQualifiedName(m.Groups(1).Value)) = If(TypeOf item Is XElement, CType(item, XElement).CreateNavigator(), item)
@@ -132,9 +140,11 @@ Public Class XQueryEvaluator
             Dim intThen As Integer = FindTopLevel(s, "then", intClose + 1)
             Dim intElse As Integer = FindTopLevel(s, "else", intClose + 1)
             If intThen < 0 OrElse intElse < intThen Then Throw New XQueryError("Syntax error: 'if' needs 'then' and 'else'")
-            Dim blnCondition As Boolean = CBool(XPath("boolean(" & s.Substring(intOpen + 1, intClose - intOpen - 1) & ")", vars)(0))
-            If blnCondition Then Return Eval(s.Substring(intThen + 4, intElse - intThen - 4), vars)
-            Return Eval(s.Substring(intElse + 4), vars)
+            Dim items As List(Of Object) = XPath("boolean(" & s.Substring(intOpen + 1, intClose - intOpen - 1) & ")", vars)
+            Dim blnCondition As Boolean = blnParseOnly OrElse CBool(items(0))
+            If blnCondition Then items = Eval(s.Substring(intThen + 4, intElse - intThen - 4), vars)
+            If blnParseOnly OrElse Not blnCondition Then items = Eval(s.Substring(intElse + 4), vars)
+            Return items
         End If
 
         If s.StartsWith("(") AndAlso MatchingClose(s, 0) = s.Length - 1 Then Return Eval(s.Substring(1, s.Length - 2), vars)
@@ -143,7 +153,9 @@ Public Class XQueryEvaluator
 
     Private Function XPath(ByVal s As String, ByVal vars As Dictionary(Of XmlQualifiedName, Object)) As List(Of Object)
         Dim items As New List(Of Object)
-        Dim result As Object = XPath2Expression.Compile(s, nsManager).Evaluate(New NodeProvider(navDocument), vars)
+        Dim expr As XPath2Expression = XPath2Expression.Compile(s, nsManager)
+        If blnParseOnly Then Return items
+        Dim result As Object = expr.Evaluate(New NodeProvider(navDocument), vars)
         If TypeOf result Is XPath2NodeIterator Then
             For Each item As XPathItem In CType(result, XPath2NodeIterator)
                 items.Add(If(item.IsNode, CType(CType(item, XPathNavigator).Clone(), Object), item.TypedValue))
