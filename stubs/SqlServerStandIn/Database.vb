@@ -597,9 +597,9 @@ Public Class Database
                 ctx.Rows = New List(Of Object())(rows)
                 keys.Add(Evaluate(strOrder, ctx, vars).Value)
             Next
-            Dim order As New List(Of Integer)(Enumerable.Range(0, alMatches.Count))
-            order.Sort(Function(a, b) If(a = b, 0, If(Comparer.Default.Compare(keys(a), keys(b)) = 0, a.CompareTo(b), Comparer.Default.Compare(keys(a), keys(b)))))
-            alMatches = order.ConvertAll(Function(i) alMatches(i))
+            Dim alRows As List(Of Object()()) = alMatches
+            alMatches = Enumerable.Range(0, alRows.Count).OrderBy(Function(i) keys(i), Comparer(Of Object).Default) _
+                .Select(Function(i) alRows(i)).ToList()
         End If
 
         Dim res As New SqlResult
