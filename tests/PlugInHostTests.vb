@@ -14,17 +14,19 @@ Public Class PlugInHostTests
     Private Shared Function StartProgram(ByVal blnWithPlugIn As Boolean) As HostProbe
         Dim strFolder As String = Path.Combine(Path.GetTempPath(), "plugin-host-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(strFolder)
-        For Each strName As String In New String() {"MainApp.exe", "ExtensibilityLib.dll"}
+        For Each strName As String In New String() {"MainApp.exe", "ExtensibilityLib.dll", "xunit.core.dll", "xunit.abstractions.dll"}
             File.Copy(Path.Combine(strBinDir, strName), Path.Combine(strFolder, strName))
         Next
         If blnWithPlugIn Then File.Copy(Path.Combine(strBinDir, "SamplePlugIn.dll"), Path.Combine(strFolder, "SamplePlugIn.dll"))
-        ' A file that isn't an assembly at all
+        ' An assembly with a form extender but without the PlugIn attribute, and a file that isn't an
+        ' assembly at all
+        File.Copy(GetType(HostProbe).Assembly.Location, Path.Combine(strFolder, "BackendTests.dll"))
         File.WriteAllText(Path.Combine(strFolder, "notes.dll"), "not an assembly")
 
         Dim setup As New AppDomainSetup
         setup.ApplicationBase = strFolder
         Dim domain As AppDomain = AppDomain.CreateDomain("MainApp", Nothing, setup)
-        Return CType(domain.CreateInstanceFromAndUnwrap(GetType(HostProbe).Assembly.Location, GetType(HostProbe).FullName), HostProbe)
+        Return CType(domain.CreateInstanceAndUnwrap(GetType(HostProbe).Assembly.FullName, GetType(HostProbe).FullName), HostProbe)
     End Function
 
     <Fact>
@@ -116,4 +118,12 @@ Public Class HostProbe
         Return Nothing
     End Function
 
+End Class
+
+''' <summary>
+''' Would replace Form2, but its assembly isn't marked as a plug-in.
+''' </summary>
+<ExtensibilityLib.FormExtender("MainApp.Form2", True)>
+Public Class UnmarkedForm2Replacement
+    Inherits Form
 End Class
