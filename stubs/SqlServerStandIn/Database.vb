@@ -615,29 +615,21 @@ Public Class Database
             Return res
         End If
 
+        ' The columns' types, from the items evaluated on a row of NULLs
+        ctx.Rows = ctx.Tables.ConvertAll(Function(t) Enumerable.Repeat(Of Object)(DBNull.Value, t.Columns.Count).ToArray())
+        res.Columns = New List(Of ResultColumn)
+        For i As Integer = 0 To alItems.Count - 1
+            res.Columns.Add(New ResultColumn(alNames(i), Evaluate(alItems(i), ctx, vars).SqlType))
+        Next
         For Each rows()() As Object In alMatches
             ctx.Rows = New List(Of Object())(rows)
             Dim values(alItems.Count - 1) As Object
-            Dim types(alItems.Count - 1) As String
             For i As Integer = 0 To alItems.Count - 1
                 Dim tv As TypedValue = Evaluate(alItems(i), ctx, vars)
                 values(i) = If(tv.IsNull, DBNull.Value, tv.Value)
-                types(i) = tv.SqlType
             Next
-            If res.Columns Is Nothing Then
-                res.Columns = New List(Of ResultColumn)
-                For i As Integer = 0 To alItems.Count - 1
-                    res.Columns.Add(New ResultColumn(alNames(i), types(i)))
-                Next
-            End If
             res.Rows.Add(values)
         Next
-        If res.Columns Is Nothing Then
-            res.Columns = New List(Of ResultColumn)
-            For i As Integer = 0 To alItems.Count - 1
-                res.Columns.Add(New ResultColumn(alNames(i), ColumnType(alItems(i), ctx)))
-            Next
-        End If
         If blnForXml Then Return ForXmlAutoElements(res, ctx.Aliases(0))
         Return res
     End Function
@@ -674,21 +666,6 @@ Public Class Database
             Case "money" : Return CDec(value).ToString("0.0000", CultureInfo.InvariantCulture)
             Case Else : Return Convert.ToString(value, CultureInfo.InvariantCulture)
         End Select
-    End Function
-
-    ''' <summary>
-    ''' The type of a select item when there is no row to evaluate it on.
-    ''' </summary>
-    Private Function ColumnType(ByVal strItem As String, ByVal ctx As RowContext) As String
-        Dim m As Match = Regex.Match(strItem, "^((\w+)\.)?(\w+)$")
-        If m.Success Then
-            For i As Integer = 0 To ctx.Tables.Count - 1
-                If m.Groups(1).Success AndAlso Not IsTableName(m.Groups(2).Value, ctx, i) Then Continue For
-                Dim intCol As Integer = ctx.Tables(i).ColumnIndex(m.Groups(3).Value)
-                If intCol >= 0 Then Return ctx.Tables(i).Columns(intCol).SqlType
-            Next
-        End If
-        Return "nvarchar"
     End Function
 
     Private Shared Function IsTableName(ByVal strName As String, ByVal ctx As RowContext, ByVal i As Integer) As Boolean

@@ -156,23 +156,18 @@ Public Class TdsSession
     Private Shared Function ReadParamValue(ByVal r As BinaryReader) As Object
         Dim bytType As Byte = r.ReadByte()
         Select Case bytType
-            Case &H26, &H68 ' INTN, BITN
+            Case &H26 ' INTN: the programs' @OrderID
                 r.ReadByte()
-                Select Case r.ReadByte()
-                    Case 0 : Return DBNull.Value
-                    Case 1 : Return CInt(r.ReadByte())
-                    Case 2 : Return CInt(r.ReadInt16())
-                    Case 4 : Return r.ReadInt32()
-                    Case Else : Return r.ReadInt64()
-                End Select
-            Case &HE7, &HEF ' NVARCHAR, NCHAR
+                If r.ReadByte() = 0 Then Return DBNull.Value
+                Return r.ReadInt32()
+            Case &HE7 ' NVARCHAR: sp_executesql's statement and parameter list
                 Dim intMax As Integer = r.ReadUInt16()
                 r.ReadBytes(5)
                 If intMax = &HFFFF Then Return ReadPlp(r)
                 Dim intLen As Integer = r.ReadUInt16()
                 If intLen = &HFFFF Then Return DBNull.Value
                 Return Encoding.Unicode.GetString(r.ReadBytes(intLen))
-            Case &H63 ' NTEXT
+            Case &H63 ' NTEXT: a statement longer than 4,000 characters
                 r.ReadInt32()
                 r.ReadBytes(5)
                 Dim intLen As Integer = r.ReadInt32()

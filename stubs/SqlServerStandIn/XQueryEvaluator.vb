@@ -103,7 +103,6 @@ Public Class XQueryEvaluator
         If TypeOf item Is XPathNavigator Then Return CType(item, XPathNavigator).Value
         If TypeOf item Is XElement Then Return CType(item, XElement).Value
         If TypeOf item Is Double Then Return XmlConvert.ToString(CDbl(item))
-        If TypeOf item Is Single Then Return XmlConvert.ToString(CSng(item))
         If TypeOf item Is Decimal Then Return XmlConvert.ToString(CDec(item))
         If TypeOf item Is Boolean Then Return If(CBool(item), "true", "false")
         Return Convert.ToString(item, CultureInfo.InvariantCulture)
