@@ -229,8 +229,8 @@ Public Class XQuery
 
     ''' <summary>
     ''' Drops the three secondary XML indexes and then the primary XML index for a column, resetting
-    ''' the secondary checkboxes. It returns the statements, each tagged (Dropped) or (Missing).
-    ''' With blnIsOpen True the connection is left open for the caller.
+    ''' the secondary checkboxes unless its Index box is checked. It returns the statements, each
+    ''' tagged (Dropped) or (Missing). With blnIsOpen True the connection is left open for the caller.
     ''' </summary>
     Private Function DropXMLIndexes(ByVal strTableName As String, _
         ByVal strColName As String, ByVal blnIsOpen As Boolean) As String
@@ -286,12 +286,12 @@ Public Class XQuery
             ' Reset the index checkboxes
             If strTableName.Contains("Orders") Then
                 ' Set the Orders table index checkboxes to false
-                If strColName.Contains("XML1") Then
+                If strColName.Contains("XML1") And Not chkOrderXML1Index.Checked Then
                     ' Contains("Orders") is also true for SalesOrders.
                     chkOrderXML1IndexPath.Checked = False
                     chkOrderXML1IndexValue.Checked = False
                     chkOrderXML1IndexProp.Checked = False
-                Else
+                ElseIf strColName.Contains("XML2") And Not chkOrderXML2Index.Checked Then
                     chkOrderXML2IndexPath.Checked = False
                     chkOrderXML2IndexValue.Checked = False
                     chkOrderXML2IndexProp.Checked = False
@@ -395,7 +395,7 @@ Public Class XQuery
             dr1 = Nothing
         Catch ex As Exception
         Finally
-            If dr.IsClosed = False Then dr.Close()
+            If dr IsNot Nothing AndAlso dr.IsClosed = False Then dr.Close()
         End Try
 
     End Sub
@@ -503,7 +503,6 @@ Public Class XQuery
 
             End If
             cnNwind.Close()
-            blnBypassHandler = False
         Catch ex As Exception
             ' An ALTER that fails, e.g. because the columns already exist, points the user to Add
             ' xml Columns.
@@ -513,6 +512,7 @@ Public Class XQuery
                 txtOrdersXQResult.Text = ex.Message
             End If
         Finally
+            blnBypassHandler = False
             cnNwind.Close()
         End Try
 
@@ -920,15 +920,15 @@ Public Class XQuery
                 dr.Read()
             End With
         Catch ex As Exception
-            ' Failure text is returned where a document would be, and the caller writes it into
-            ' the column like any other returned string.
-            Return "Error executing query"
+            ' The fill loop shows the error and leaves the row as it was.
+            Throw
         End Try
 
         If dr Is Nothing Then
         End If
 
         If dr.HasRows = False Then
+            dr.Close()
             Return "Order is missing"
         End If
 
@@ -1084,8 +1084,8 @@ Public Class XQuery
                 drDetails = .ExecuteReader()
             End With
         Catch ex As Exception
-            If drDetails.IsClosed = False Then drDetails.Close()
-            Return ex.Message
+            If drDetails IsNot Nothing AndAlso drDetails.IsClosed = False Then drDetails.Close()
+            Throw
         End Try
 
         With drDetails
@@ -1125,6 +1125,7 @@ Public Class XQuery
             Else
                 ' An order with no detail rows returns an empty string, so its OrderXML2 value is
                 ' set from an empty literal rather than a document.
+                .Close()
                 Return ""
             End If
         End With
@@ -1338,14 +1339,15 @@ Public Class XQuery
             Dim strFilePath As String = Application.StartupPath & _
                 "\" & strColName & "SchemaColl.xsd"
 
-            Dim xwNewFile As New XmlTextWriter(strFilePath, System.Text.Encoding.Unicode)
-            With xwNewFile
-                .Formatting = Formatting.Indented
-                xrSource.MoveToContent()
-                xwNewFile.WriteNode(xrSource, False)
-                .Flush()
-                .Close()
-            End With
+            Using xwNewFile As New XmlTextWriter(strFilePath, System.Text.Encoding.Unicode)
+                With xwNewFile
+                    .Formatting = Formatting.Indented
+                    xrSource.MoveToContent()
+                    xwNewFile.WriteNode(xrSource, False)
+                    .Flush()
+                    .Close()
+                End With
+            End Using
             xrSource.Close()
 
             ' read the file
@@ -1844,6 +1846,8 @@ Public Class XQuery
                         sbXML.Length = 0
                         sbXML.Append(curValue.ToString)
                         intRows = 1
+                    Else
+                        Throw
                     End If
                 End Try
 
