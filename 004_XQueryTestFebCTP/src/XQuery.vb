@@ -271,14 +271,15 @@ Public Class XQuery
                 strSQL = strSQL & " (Missing)"
             End Try
             strResult = strResult & strSQL & ControlChars.NewLine
-            ' Clears the secondary boxes of the matching column. These boxes have no
-            ' CheckedChanged handler in this class, so no bypass is needed.
+            ' Clears the secondary boxes of the matching column, unless its Index box is still
+            ' checked for a schema change to rebuild them. These boxes have no CheckedChanged
+            ' handler in this class, so no bypass is needed.
             If strTableName.Contains("Orders") Then
-                If strColName.Contains("XML1") Then
+                If strColName.Contains("XML1") And Not chkOrderXML1Index.Checked Then
                     chkOrderXML1IndexPath.Checked = False
                     chkOrderXML1IndexValue.Checked = False
                     chkOrderXML1IndexProp.Checked = False
-                Else
+                ElseIf strColName.Contains("XML2") And Not chkOrderXML2Index.Checked Then
                     chkOrderXML2IndexPath.Checked = False
                     chkOrderXML2IndexValue.Checked = False
                     chkOrderXML2IndexProp.Checked = False
@@ -369,7 +370,7 @@ Public Class XQuery
         Catch xe As Exception
             ' Do nothing
         Finally
-            If rdr.IsClosed = False Then rdr.Close()
+            If rdr IsNot Nothing AndAlso rdr.IsClosed = False Then rdr.Close()
         End Try
     End Sub
 
@@ -465,7 +466,6 @@ Public Class XQuery
 
             End If
             cnNwind.Close()
-            blnBypassHandler = False
         Catch ex As Exception
             If ex.Message.Contains("failed") Then
                 txtOrdersXQResult.Text = "Click Add xml Columns to correct the problem"
@@ -473,6 +473,7 @@ Public Class XQuery
                 txtOrdersXQResult.Text = ex.Message
             End If
         Finally
+            blnBypassHandler = False
             cnNwind.Close()
         End Try
     End Sub
@@ -813,9 +814,8 @@ Public Class XQuery
             Try
                 xrd = .ExecuteRow()
             Catch xe As Exception
-                ' A failure returns message text in place of a document, and the caller inlines it
-                ' in the UPDATE like a document.
-                Return "Error executing query"
+                ' The fill loop shows the error and leaves the row as it was.
+                Throw
             End Try
 
         End With
@@ -934,7 +934,7 @@ Public Class XQuery
                         intOrderID.ToString
                     intSizeErrors = intSizeErrors + 1
                 End If
-                txtOrdersXQResult.Text = xe.Message _
+                txtOrdersXQResult.Text = txtOrdersXQResult.Text & xe.Message _
                     & ControlChars.NewLine
                 My.Application.DoEvents()
             End Try
@@ -1007,7 +1007,7 @@ Public Class XQuery
             Try
                 xrd = .ExecuteRow()
             Catch xe As Exception
-                Return "Error executing query"
+                Throw
             End Try
         End With
 
@@ -1142,8 +1142,8 @@ Public Class XQuery
                 lineItemRdr = cmNwind.ExecuteReader()
             End With
         Catch xe As Exception
-            If lineItemRdr.IsClosed = False Then lineItemRdr.Close()
-            Return xe.Message
+            If lineItemRdr IsNot Nothing AndAlso lineItemRdr.IsClosed = False Then lineItemRdr.Close()
+            Throw
         End Try
 
         With lineItemRdr
@@ -1178,6 +1178,7 @@ Public Class XQuery
                 Loop
                 .Close()
             Else
+                .Close()
                 Return ""
             End If
         End With
@@ -1234,12 +1235,13 @@ Public Class XQuery
             cmNwind.CommandText = strSelect
             cnNwind.Open()
             rdrXML = cmNwind.ExecuteXmlReader()
-            Dim xwst As New XmlTextWriter(strFile, Encoding.Unicode)
-            xwst.Formatting = Formatting.Indented
-            rdrXML.MoveToContent()
-            xwst.WriteNode(rdrXML, False)
-            xwst.Flush()
-            xwst.Close()
+            Using xwst As New XmlTextWriter(strFile, Encoding.Unicode)
+                xwst.Formatting = Formatting.Indented
+                rdrXML.MoveToContent()
+                xwst.WriteNode(rdrXML, False)
+                xwst.Flush()
+                xwst.Close()
+            End Using
             rdrXML.Close()
             cnNwind.Close()
             If System.IO.File.Exists(strFile) Then
@@ -1391,12 +1393,13 @@ Public Class XQuery
             strFile = Application.StartupPath _
                 & "\" & strColName & "SchemaColl.xsd"
             ' Save the schema to a file
-            Dim xwst As New XmlTextWriter(strFile, Encoding.Unicode)
-            xwst.Formatting = Formatting.Indented
-            xrd.MoveToContent()
-            xwst.WriteNode(xrd, False)
-            xwst.Flush()
-            xwst.Close()
+            Using xwst As New XmlTextWriter(strFile, Encoding.Unicode)
+                xwst.Formatting = Formatting.Indented
+                xrd.MoveToContent()
+                xwst.WriteNode(xrd, False)
+                xwst.Flush()
+                xwst.Close()
+            End Using
             xrd.Close()
             If File.Exists(strFile) Then
                 strLine = File.ReadAllText(strFile)
@@ -1908,6 +1911,8 @@ Public Class XQuery
                             sbXML.Length = 0
                             sbXML.Append(obj.ToString)
                             intRows = 1
+                        Else
+                            Throw
                         End If
                     End Try
                 Else
