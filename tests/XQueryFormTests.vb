@@ -4,6 +4,7 @@ Imports System.IO
 Imports System.Net.Sockets
 Imports System.Reflection
 Imports System.Text.RegularExpressions
+Imports System.Xml.Linq
 
 ''' <summary>
 ''' Starts the SQL Server stand-in on port 11533 for the XQuery programs' tests, and stops it after
@@ -12,22 +13,26 @@ Imports System.Text.RegularExpressions
 Public Class StandInFixture
     Implements IDisposable
 
-    Private ReadOnly prcStandIn As Process
+    Public Shared ReadOnly strBin As String = Path.GetDirectoryName(GetType(StandInFixture).Assembly.Location)
+    Private ReadOnly prcStandIn As Process = StartStandIn(11533, Path.Combine(strBin, "Northwind.xml"))
 
-    Public Sub New()
-        Dim strBin As String = Path.GetDirectoryName(GetType(StandInFixture).Assembly.Location)
-        prcStandIn = Process.Start(New ProcessStartInfo("mono", """" & Path.Combine(strBin, "SqlServerStandIn.exe") & """ 11533") _
-            With {.UseShellExecute = False, .RedirectStandardOutput = True})
+    ''' <summary>
+    ''' Starts a stand-in on intPort with the data in strDataFile, and waits till it listens.
+    ''' </summary>
+    Public Shared Function StartStandIn(ByVal intPort As Integer, ByVal strDataFile As String) As Process
+        Dim prc As Process = Process.Start(New ProcessStartInfo("mono", """" & Path.Combine(strBin, "SqlServerStandIn.exe") & """ " & _
+            intPort & " """ & strDataFile & """") With {.UseShellExecute = False, .RedirectStandardOutput = True})
         For i As Integer = 1 To 100
             Try
-                Using tcp As New TcpClient("127.0.0.1", 11533)
+                Using tcp As New TcpClient("127.0.0.1", intPort)
                 End Using
-                Return
+                Exit For
             Catch ex As SocketException
                 Threading.Thread.Sleep(100)
             End Try
         Next
-    End Sub
+        Return prc
+    End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
         prcStandIn.Kill()
@@ -44,20 +49,28 @@ End Class
 Public MustInherit Class XQueryFormTests
     Implements IClassFixture(Of StandInFixture), IDisposable
 
-    Protected ReadOnly frm As Form
+    Protected frm As Form
     Protected ReadOnly alMessages As New List(Of String)
     Private ReadOnly tmrMessages As New Timer With {.Interval = 50}
 
     Protected Sub New(ByVal frmProgram As Form)
         AddHandler tmrMessages.Tick, AddressOf CloseMessageBoxes
         tmrMessages.Start()
-        frm = frmProgram
-        ' The program's own settings, pointed at the stand-in that the tests started
-        Dim settings As ApplicationSettingsBase = CType(frm.GetType().Assembly.GetType(frm.GetType().Namespace & ".Settings") _
-            .GetProperty("Default").GetValue(Nothing), ApplicationSettingsBase)
-        settings("NorthwindConnection") = "Data Source=127.0.0.1,11533;Initial Catalog=Northwind;User ID=northwind;Password=northwind"
-        frm.Show()
+        frm = Open(frmProgram, 11533, True)
     End Sub
+
+    ''' <summary>
+    ''' Shows the program against the stand-in on intPort, with its DropOrdersXMLOnStart setting.
+    ''' </summary>
+    Protected Function Open(ByVal frmProgram As Form, ByVal intPort As Integer, ByVal blnDropOnStart As Boolean) As Form
+        ' The program's own settings
+        Dim settings As ApplicationSettingsBase = CType(frmProgram.GetType().Assembly.GetType(frmProgram.GetType().Namespace & ".Settings") _
+            .GetProperty("Default").GetValue(Nothing), ApplicationSettingsBase)
+        settings("NorthwindConnection") = "Data Source=127.0.0.1," & intPort & ";Initial Catalog=Northwind;User ID=northwind;Password=northwind"
+        settings("DropOrdersXMLOnStart") = blnDropOnStart
+        frmProgram.Show()
+        Return frmProgram
+    End Function
 
     Private Sub CloseMessageBoxes(ByVal sender As Object, ByVal e As EventArgs)
         For Each frmOpen As Form In Application.OpenForms
@@ -117,6 +130,27 @@ Public MustInherit Class XQueryFormTests
         Assert.Contains("<nwso:SalesOrderNumber>7016</nwso:SalesOrderNumber>", strDoc)
         Assert.Contains("<nwst:Name>Prairie Grocers</nwst:Name>", strDoc)
         Assert.Contains("<nwso:ItemsOrdered>", strDoc)
+    End Sub
+
+    <Fact>
+    Public Sub FillOrderXML2GoesOnPastAnOrderWithoutDetails()
+        ' A stand-in of its own, on data where order 7008 has no detail rows
+        Dim xdData As XDocument = XDocument.Load(Path.Combine(StandInFixture.strBin, "Northwind.xml"))
+        xdData.Root.Elements("Table").Single(Function(xe) xe.@Name = "Order Details").Elements("Row") _
+            .Where(Function(xe) xe.@OrderID = "7008").Remove()
+        Dim strData As String = Path.Combine(Path.GetTempPath(), "NorthwindWithoutDetails.xml")
+        xdData.Save(strData)
+        Using prcStandIn As Process = StandInFixture.StartStandIn(11534, strData)
+            Try
+                frm.Close()
+                frm = Open(CType(Activator.CreateInstance(frm.GetType()), Form), 11534, True)
+                Click("btnFillOrderXML2")
+                Assert.Equal("16", Text("txtRows"))
+                Assert.Contains("<nwso:SalesOrderNumber>7016</nwso:SalesOrderNumber>", Text("txtOrdersXQResult"))
+            Finally
+                prcStandIn.Kill()
+            End Try
+        End Using
     End Sub
 
     <Fact>
@@ -257,6 +291,27 @@ Public Class XQueryTestFebCTPTests
         Assert.StartsWith("UPDATE Orders SET OrderXML1 = N'<?xml", Text("txtOrderSQL"))
         Assert.Contains("<OrderDate>1997-11-19T", Text("txtOrdersXQResult"))
         Assert.DoesNotContain("XML Validation", Text("txtOrdersXQResult"))
+    End Sub
+
+    <Fact>
+    Public Sub ReloadChecksTheSchemaBoxOfTheCollectionThatExists()
+        Check("chkOrderXML1Schema", True)
+        frm.Close()
+        frm = Open(New XQueryTestFebCTP.XQuery(), 11533, False)
+        Assert.True(Ctl(Of CheckBox)("chkOrderXML1Schema").Checked)
+        Assert.False(Ctl(Of CheckBox)("chkOrderXML2Schema").Checked)
+    End Sub
+
+    <Fact>
+    Public Sub NullXmlRowsShowAnErrorNotAResult()
+        Click("btnFillOrderXML1")
+        Ctl(Of RadioButton)("rbXQueryClear").Checked = True
+        Ctl(Of TextBox)("txtOrderSQL").Text = "SELECT OrderXML2 FROM Orders"
+        ' The offer to fill the empty OrderXML2 column is closed, not taken
+        Click("btnExecuteOrders")
+        Assert.Single(alMessages)
+        Assert.DoesNotContain("<SalesOrders", Text("txtOrdersXQResult"))
+        Assert.NotEqual("", Text("txtOrdersXQResult"))
     End Sub
 
 End Class
