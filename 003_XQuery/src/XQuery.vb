@@ -84,7 +84,6 @@ Public Class XQuery
 
         Dim strCon As String = Nothing
         Dim strSql As String
-        Dim drID As SqlDataReader
         Try
 
             ' check for presence of Internet Explorer
@@ -176,8 +175,7 @@ Public Class XQuery
             ' ORDER BY makes the list ascending, which the "last item plus one" start values
             ' depend on.
             cmNwind.CommandText = strSql
-            drID = cmNwind.ExecuteReader
-            Dim dr As SqlDataReader = drID
+            Dim dr As SqlDataReader = cmNwind.ExecuteReader
             If dr.HasRows Then
                 Do While dr.Read
                     alOrderIDs.Add(dr.GetValue(0))
@@ -382,17 +380,14 @@ Public Class XQuery
 
         Try
             dr = cmNwind.ExecuteReader
-            Dim dr1 As SqlDataReader = dr
-            If dr1.HasRows Then
-                Do While dr1.Read
+            If dr.HasRows Then
+                Do While dr.Read
                     ' The names are joined as "a, b, c, ", so later tests are substring matches.
-                    strIndexes &= dr1.GetString(0) & ", "
+                    strIndexes &= dr.GetString(0) & ", "
                 Loop
-                dr1.Close()
+                dr.Close()
                 SetIndexCheckBoxes(strTableName, strIndexes)
-            Else
             End If
-            dr1 = Nothing
         Catch ex As Exception
         Finally
             If dr IsNot Nothing AndAlso dr.IsClosed = False Then dr.Close()
@@ -499,8 +494,6 @@ Public Class XQuery
             If intResult = -1 Then
                 txtOrdersXQResult.Text = ""
                 OrdersControlState(True)
-            Else
-
             End If
             cnNwind.Close()
         Catch ex As Exception
@@ -532,15 +525,15 @@ Public Class XQuery
             DropXMLIndexes(strTableName, strColName, False)
 
             Dim strResult As String = Nothing
-            Dim strResult1 As String = "ALTER TABLE " & strTableName & " DROP COLUMN " & _
+            Dim strDropColSQL As String = "ALTER TABLE " & strTableName & " DROP COLUMN " & _
                     strColName & "; "
 
             ' drop the related XmlSchemaCollection
-            Dim strResult2 As String = "DROP XML SCHEMA COLLECTION " & strColName & _
+            Dim strDropCollSQL As String = "DROP XML SCHEMA COLLECTION " & strColName & _
                     "SchemaColl; "
 
             ' add an untyped xml column to the table
-            Dim strResult3 As String = "ALTER TABLE " & strTableName & " ADD " & _
+            Dim strAlterSQL As String = "ALTER TABLE " & strTableName & " ADD " & _
                 strColName & " xml NULL;"
 
             cnNwind.Open()
@@ -548,14 +541,14 @@ Public Class XQuery
             ' the re-added column is untyped. A failed step is recorded and the rest still run.
             For i As Integer = 1 To 3
                 If i = 1 Then
-                    cmNwind.CommandText = strResult1
-                    strResult &= strResult1
+                    cmNwind.CommandText = strDropColSQL
+                    strResult &= strDropColSQL
                 ElseIf i = 2 Then
-                    cmNwind.CommandText = strResult2
-                    strResult &= strResult2
+                    cmNwind.CommandText = strDropCollSQL
+                    strResult &= strDropCollSQL
                 ElseIf i = 3 Then
-                    cmNwind.CommandText = strResult3
-                    strResult &= strResult3
+                    cmNwind.CommandText = strAlterSQL
+                    strResult &= strAlterSQL
                 End If
 
                 strResult &= vbCr & vbLf
@@ -910,22 +903,15 @@ Public Class XQuery
                 "AND c.CustomerID = o.CustomerID AND e.EmployeeID = o.EmployeeID AND " & _
                 "s.ShipperID = o.ShipVia"
 
-        Try
-            With cmNwind
-                ' Reuses the @OrderID parameter that btnFillOrderXML2_Click adds as Parameters(0),
-                ' so this only runs inside that fill loop.
-                .Parameters(0).Value = intOrderID
-                .CommandText = strSQL
-                dr = .ExecuteReader()
-                dr.Read()
-            End With
-        Catch ex As Exception
-            ' The fill loop shows the error and leaves the row as it was.
-            Throw
-        End Try
-
-        If dr Is Nothing Then
-        End If
+        ' An error here reaches the fill loop, which shows it and leaves the row as it was.
+        With cmNwind
+            ' Reuses the @OrderID parameter that btnFillOrderXML2_Click adds as Parameters(0),
+            ' so this only runs inside that fill loop.
+            .Parameters(0).Value = intOrderID
+            .CommandText = strSQL
+            dr = .ExecuteReader()
+            dr.Read()
+        End With
 
         If dr.HasRows = False Then
             dr.Close()
@@ -1024,14 +1010,14 @@ Public Class XQuery
 
             ' This is the SalesContact element section, stores employee details
             .WriteStartElement("nwsc", "SalesContact", salesContactNS)
-            strName = dr.GetString(12) & " " & dr.GetString(13).ToString
+            strName = dr.GetString(12) & " " & dr.GetString(13)
             .WriteElementString("nwsc", "Name", salesContactNS, strName)
             .WriteElementString("nwsc", "Title", salesContactNS, dr.GetString(14))
             strPhone = "(555) 555-0100 X" & dr.GetString(15)
             .WriteElementString("nwsc", "Phone", salesContactNS, strPhone)
             ' The employee address is the lower-cased first initial plus the lower-cased last
             ' name, e.g. "Jane Doe" gives "jdoe". An empty first name would make Substring throw.
-            strEmail = dr.GetString(12).ToString.Substring(0, 1).ToLower
+            strEmail = dr.GetString(12).Substring(0, 1).ToLower
             strEmail &= dr.GetString(13).ToLower & "@northwind.com"
             .WriteElementString("nwsc", "EMail", salesContactNS, strEmail)
             .WriteEndElement()
@@ -1076,22 +1062,13 @@ Public Class XQuery
                 "WHERE d.OrderID = " & intOrderID.ToString & _
                 " AND p.ProductID = d.ProductID"
 
-        Dim drDetails As SqlDataReader = Nothing
-
-        Try
-            With cmNwind
-                .CommandText = strSQL
-                drDetails = .ExecuteReader()
-            End With
-        Catch ex As Exception
-            If drDetails IsNot Nothing AndAlso drDetails.IsClosed = False Then drDetails.Close()
-            Throw
-        End Try
+        cmNwind.CommandText = strSQL
+        Dim drDetails As SqlDataReader = cmNwind.ExecuteReader()
 
         With drDetails
             If .HasRows Then
                 Do While .Read()
-                    Dim intDiscount As Decimal
+                    Dim decDiscount As Decimal
                     Dim decLineItem As Decimal
                     intItemNumber += 1
                     writer.WriteStartElement("nwso", "LineItem", salesOrderNS)
@@ -1109,12 +1086,12 @@ Public Class XQuery
                         .GetDecimal(4).ToString("#0.00"))
                     ' Discount is read with GetValue and CDec so it converts whatever numeric type
                     ' the column returns. It is shown times 100, e.g. 0.15 becomes "15.0".
-                    intDiscount = CDec(.GetValue(5))
+                    decDiscount = CDec(.GetValue(5))
                     writer.WriteElementString("nwso", "Discount", salesOrderNS, _
                         (100 * CDec(.GetValue(5))).ToString("#0.0"))
                     ' Extended = quantity * unit price * (1 - discount), e.g. 10 * 14.00 * (1 -
                     ' 0.15) = 119.00. Subtotal below is the sum of these.
-                    decLineItem = (CDec(.GetInt16(3))) * .GetDecimal(4) * (1 - intDiscount)
+                    decLineItem = .GetInt16(3) * .GetDecimal(4) * (1 - decDiscount)
                     writer.WriteElementString("nwso", "Extended", salesOrderNS, _
                         decLineItem.ToString("0.00"))
                     writer.WriteEndElement()
@@ -1224,16 +1201,13 @@ Public Class XQuery
         Cursor = Cursors.WaitCursor
         txtOrderSQL.Text = ""
         txtOrdersXQResult.Text = ""
-        Dim strXmlColName As String = Nothing
         Dim strTableName As String = "Orders"
         ' Determine whether to add or drop the schema collection for the column
 
         If chkOrderXML1Schema.Checked Then
             txtOrderSQL.Text = CreateXmlSchemaCollection(strTableName, "OrderXML1")
-            ' strXmlColName is Nothing here, so the name is just "OrderXML1". The empty namespace
-            ' returns the whole collection.
-            txtOrdersXQResult.Text = ReadXmlSchemaCollection(strXmlColName & "OrderXML1", "") & _
-                vbCrLf
+            ' The empty namespace returns the whole collection.
+            txtOrdersXQResult.Text = ReadXmlSchemaCollection("OrderXML1", "") & vbCrLf
         Else
             txtOrderSQL.Text = DropXmlSchemaCollection(strTableName, "OrderXML1")
         End If
@@ -1476,9 +1450,8 @@ Public Class XQuery
             txtOrderSQL.Text = CreateOrderXMLIndexes(strTableName, "OrderXML2")
 
             ' OrderXML column
-            txtOrdersXQResult.Text = GetXMLIndexStats(strTableName, "OrdersXML2")
-            ' The statistics list every index on Orders, so the match is on pidx_OrderXML2
-            ' whatever name was passed above.
+            txtOrdersXQResult.Text = GetXMLIndexStats(strTableName, "OrderXML2")
+            ' The statistics list every index on Orders.
             If txtOrdersXQResult.Text.Contains("pidx_OrderXML2") = False Then
                 txtOrdersXQResult.Text &= "Index Name: ?idx_OrderXML2 stats " & _
                     "won't appear until you add some XML content."
@@ -1772,11 +1745,11 @@ Public Class XQuery
     ''' <summary>
     ''' Runs strXQL and wraps each row's first column, which must be xml, as a child of a
     ''' &lt;strRootName&gt; element. It times the run and returns up to 1,000,000 characters. With
-    ''' blnOpenConn True the connection is closed after reading.
+    ''' blnCloseConn True the connection is closed after reading.
     ''' </summary>
     Private Function GetXQueryResult(ByVal strXQL As String, ByVal strRootName As String, _
         ByVal intMaxRows As Integer, ByVal blnSqlXml As Boolean, _
-        ByVal blnOpenConn As Boolean, ByVal blnIsRandom As Boolean) As String
+        ByVal blnCloseConn As Boolean, ByVal blnIsRandom As Boolean) As String
 
         Dim r As XmlReader
         Dim w As XmlWriter = Nothing
@@ -1808,23 +1781,21 @@ Public Class XQuery
             cmNwind.CommandText = strXQL
             cnNwind.Open()
             Dim dr As SqlDataReader = cmNwind.ExecuteReader
-            Dim drRows As SqlDataReader = dr
 
-            If drRows.HasRows Then
+            If dr.HasRows Then
                 objTimer.Start("")
                 w.WriteStartElement(strRootName)
                 Try
-                    Do While drRows.Read
+                    Do While dr.Read
                         ' write each xml document to the writer
                         ' get the sqlxml object from the reader
-                        Dim sx As SqlXml = drRows.GetSqlXml(0)
+                        Dim sx As SqlXml = dr.GetSqlXml(0)
                         ' read it
                         r = sx.CreateReader
                         r.MoveToContent()
                         ' write it
                         w.WriteNode(r, False)
 
-                        Dim strJoinID As String = drRows.GetValue(0).ToString
                         ' Progress is updated only when intRows is a multiple of 50 (0, 50,
                         ' 100...), and never when blnIsRandom is set.
                         If blnIsRandom OrElse intRows Mod 50 <> 0 Then
@@ -1842,9 +1813,8 @@ Public Class XQuery
                     ' then becomes that row's scalar value, counted as one row.
                     If ex.Message.Contains("Specified cast") Then
                         w.Close()
-                        Dim curValue As Object = drRows.GetValue(0)
                         sbXML.Length = 0
-                        sbXML.Append(curValue.ToString)
+                        sbXML.Append(dr.GetValue(0).ToString)
                         intRows = 1
                     Else
                         Throw
@@ -1855,7 +1825,6 @@ Public Class XQuery
                 sbXML.Append("XQuery expression returned no rows. ")
             End If
 
-            drRows = Nothing
             dblTime = objTimer.ElapsedTime()
             pbFillColumn.Value = pbFillColumn.Maximum
             objTimer.Done()
@@ -1879,7 +1848,7 @@ Public Class XQuery
             End If
 
             If Not dr.IsClosed Then dr.Close()
-            If blnOpenConn Then
+            If blnCloseConn Then
                 cnNwind.Close()
             End If
 
