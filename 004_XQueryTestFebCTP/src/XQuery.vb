@@ -94,7 +94,7 @@ Public Class XQuery
             cnNwind.Open()
 
             ' Determine if user wants to drop the existing xml columns
-            Dim blnDropOrderTables As Boolean = My.Settings.DropOrdersXMLOnStart
+            Dim blnDropXmlCols As Boolean = My.Settings.DropOrdersXMLOnStart
             ' DBCC CLEANTABLE reclaims space left by dropped variable-length columns, such as
             ' earlier xml columns; strSizeError tells the user to rely on it.
             If My.Settings.CleanTablesOnStart Then
@@ -103,7 +103,7 @@ Public Class XQuery
                 cmNwind.CommandText = strClean
                 cmNwind.ExecuteNonQuery()
             End If
-            If blnDropOrderTables = True Then
+            If blnDropXmlCols = True Then
                 Dim strSQL As String = Nothing
                 Dim strResult As String = Nothing
                 Dim strColName As String = Nothing
@@ -455,15 +455,13 @@ Public Class XQuery
             cmNwind.CommandText = strSQL
             ' The caller closes the connection first, because Open throws when it is already open.
             cnNwind.Open()
-            Dim i As Integer = _
+            Dim intResult As Integer = _
                 cmNwind.ExecuteNonQuery()
             ' ExecuteNonQuery returns -1 for DDL such as ALTER TABLE, since no rows are affected.
             ' Only then are the fill and index controls enabled.
-            If i = -1 Then
+            If intResult = -1 Then
                 txtOrdersXQResult.Text = ""
                 OrdersControlState(True)
-            Else
-
             End If
             cnNwind.Close()
         Catch ex As Exception
@@ -485,20 +483,18 @@ Public Class XQuery
     ''' </summary>
     Private Function DropXmlSchemaCollection(ByVal strTableName As String, ByVal strColName As String) As String
         Try
-            Dim strRow As String = Nothing
+            Dim strResult As String = Nothing
             Dim strDropColSQL As String
-            Dim strCreateSQL As String
-            Dim strTransSQL As String
+            Dim strDropCollSQL As String
             Dim strAlterSQL As String
             txtOrdersXQResult.Text = ""
             ' A column with XML indexes cannot be dropped, so indexes go first. False closes the
             ' connection, which is opened again below.
             DropXMLIndexes(strTableName, strColName, False)
-            strRow = Nothing
             strDropColSQL = _
                 "ALTER TABLE " & strTableName _
                 & " DROP COLUMN " & strColName & "; "
-            strCreateSQL = _
+            strDropCollSQL = _
                 "DROP XML SCHEMA COLLECTION " & strColName & "SchemaColl; "
             strAlterSQL = _
                 "ALTER TABLE " & strTableName _
@@ -506,27 +502,27 @@ Public Class XQuery
             cnNwind.Open()
             ' Each step is attempted even if an earlier one failed, and its error text is kept in
             ' the returned report.
-            For Count As Integer = 1 To 3
-                If Count = 1 Then
+            For intCount As Integer = 1 To 3
+                If intCount = 1 Then
                     cmNwind.CommandText = strDropColSQL
-                    strRow = strRow & strDropColSQL
-                ElseIf Count = 2 Then
-                    cmNwind.CommandText = strCreateSQL
-                    strRow = strRow & strCreateSQL
-                ElseIf Count = 3 Then
+                    strResult = strResult & strDropColSQL
+                ElseIf intCount = 2 Then
+                    cmNwind.CommandText = strDropCollSQL
+                    strResult = strResult & strDropCollSQL
+                ElseIf intCount = 3 Then
                     cmNwind.CommandText = strAlterSQL
-                    strRow = strRow & strAlterSQL
+                    strResult = strResult & strAlterSQL
                 End If
-                strRow = strRow & ControlChars.NewLine
+                strResult = strResult & ControlChars.NewLine
                 Try
                     cmNwind.ExecuteNonQuery()
                 Catch xe As Exception
-                    strRow = strRow & xe.Message & ControlChars.NewLine
+                    strResult = strResult & xe.Message & ControlChars.NewLine
                 End Try
             Next
             cnNwind.Close()
             Return "-- Click Fill " & strColName & " to repopulate the column" _
-                & ControlChars.NewLine & strRow
+                & ControlChars.NewLine & strResult
         Catch ex As Exception
             Return ex.Message
         Finally
@@ -811,18 +807,12 @@ Public Class XQuery
         With cmNwind
             .Parameters(0).Value = intOrderID
             .CommandText = strSQL
-            Try
-                xrd = .ExecuteRow()
-            Catch xe As Exception
-                ' The fill loop shows the error and leaves the row as it was.
-                Throw
-            End Try
-
+            ' An error here reaches the fill loop, which shows it and leaves the row as it was.
+            xrd = .ExecuteRow()
         End With
 
         If xrd Is Nothing Then Return "Order is missing"
 
-        Dim ms As New MemoryStream
         Dim xws As New XmlWriterSettings
         Dim sb As New StringBuilder
         Dim strOrderXML1Doc As String
@@ -857,7 +847,7 @@ Public Class XQuery
             End If
             .WriteElementString("ShipVia", xrd.GetInt32(6).ToString())
             .WriteElementString("Freight", xrd.GetDecimal(7).ToString())
-            .WriteElementString("ShipName", xrd.GetString(8).ToString())
+            .WriteElementString("ShipName", xrd.GetString(8))
             .WriteElementString("ShipAddress", xrd.GetString(9))
             .WriteElementString("ShipCity", xrd.GetString(10))
             If Not xrd.IsDBNull(11) Then .WriteElementString("ShipRegion", xrd.GetString(11))
@@ -870,9 +860,7 @@ Public Class XQuery
         End With
 
         ' Return Unicode-encoded string with escaped single quotes
-        strOrderXML1Doc = Nothing
         strOrderXML1Doc = sb.ToString
-        ms.Close()
         ' Counts the characters before the quotes are doubled.
         lngBytes = lngBytes + strOrderXML1Doc.Length
         ' Doubles single quotes for the N'' literal, so O'Neil becomes O''Neil.
@@ -976,15 +964,15 @@ Public Class XQuery
     ''' missing", when any of the three related rows is absent.
     ''' </summary>
     Private Function CreateOrderXML2Doc(ByVal intOrderID As Integer) As String
-        Dim decTotalValue As Decimal
+        Dim decSubTotal As Decimal
         Dim intTotalLineItems As Integer = 0
         Dim intItemsOrdered As Integer = 0
         Dim xrd As SqlRecord = Nothing
-        Dim strOrderID As String
+        Dim strSalesOrderNS As String
         Dim strSQL As String = Nothing
-        Dim strBillToID As String
-        Dim strSalesContactID As String
-        Dim strShipTo As String
+        Dim strBillToNS As String
+        Dim strSalesContactNS As String
+        Dim strShipToNS As String
 
         ' Query for multiple XML projections
         strSQL = _
@@ -1004,11 +992,7 @@ Public Class XQuery
         With cmNwind
             .Parameters(0).Value = intOrderID
             .CommandText = strSQL
-            Try
-                xrd = .ExecuteRow()
-            Catch xe As Exception
-                Throw
-            End Try
+            xrd = .ExecuteRow()
         End With
 
         If xrd Is Nothing Then Return "Order is missing"
@@ -1027,104 +1011,104 @@ Public Class XQuery
         ' These four namespace URIs must match the target namespaces read back in
         ' chkOrderXML2Schema_CheckedChanged and those declared by the sample queries.
         strBaseNS = "http://www.northwind.com/schemas/"
-        strOrderID = strBaseNS & "SalesOrder"
-        strBillToID = strBaseNS & "BillTo"
-        strSalesContactID = strBaseNS & "SalesContact"
-        strShipTo = strBaseNS & "ShipTo"
+        strSalesOrderNS = strBaseNS & "SalesOrder"
+        strBillToNS = strBaseNS & "BillTo"
+        strSalesContactNS = strBaseNS & "SalesContact"
+        strShipToNS = strBaseNS & "ShipTo"
         With xw
-            .WriteStartElement("nwso", "SalesOrder", strOrderID)
-            .WriteAttributeString("nwso", "OrderID", strOrderID, xrd.GetInt32(0).ToString())
-            .WriteAttributeString("nwso", "OrderDate", strOrderID, _
+            .WriteStartElement("nwso", "SalesOrder", strSalesOrderNS)
+            .WriteAttributeString("nwso", "OrderID", strSalesOrderNS, xrd.GetInt32(0).ToString())
+            .WriteAttributeString("nwso", "OrderDate", strSalesOrderNS, _
                 xrd.GetDateTime(16).ToUniversalTime.ToString("yyyy-MM-ddTHH:mm:ssZ"))
-            .WriteAttributeString("nwso", "CustomerID", strOrderID, xrd.GetString(1))
-            .WriteAttributeString("nwso", "EmployeeID", strOrderID, xrd.GetInt32(11).ToString())
-            .WriteAttributeString("nwso", "PaymentID", strOrderID, "1")
-            .WriteAttributeString("nwso", "CurrencyID", strOrderID, "1")
-            .WriteAttributeString("nwso", "FobID", strOrderID, "1")
-            .WriteAttributeString("nwso", "ShipperID", strOrderID, xrd.GetInt32(19).ToString())
-            .WriteElementString("nwso", "SalesOrderNumber", strOrderID, xrd.GetInt32(0).ToString())
-            .WriteElementString("nwso", "SalesOrderDate", strOrderID, _
+            .WriteAttributeString("nwso", "CustomerID", strSalesOrderNS, xrd.GetString(1))
+            .WriteAttributeString("nwso", "EmployeeID", strSalesOrderNS, xrd.GetInt32(11).ToString())
+            .WriteAttributeString("nwso", "PaymentID", strSalesOrderNS, "1")
+            .WriteAttributeString("nwso", "CurrencyID", strSalesOrderNS, "1")
+            .WriteAttributeString("nwso", "FobID", strSalesOrderNS, "1")
+            .WriteAttributeString("nwso", "ShipperID", strSalesOrderNS, xrd.GetInt32(19).ToString())
+            .WriteElementString("nwso", "SalesOrderNumber", strSalesOrderNS, xrd.GetInt32(0).ToString())
+            .WriteElementString("nwso", "SalesOrderDate", strSalesOrderNS, _
             xrd.GetDateTime(16).ToUniversalTime.ToString("yyyy-MM-ddTHH:mm:ssZ"))
-            .WriteStartElement("nwso", "Terms", strOrderID)
-            .WriteElementString("nwso", "Payment", strOrderID, "Net 30 Days")
-            .WriteElementString("nwso", "Currency", strOrderID, "US$")
+            .WriteStartElement("nwso", "Terms", strSalesOrderNS)
+            .WriteElementString("nwso", "Payment", strSalesOrderNS, "Net 30 Days")
+            .WriteElementString("nwso", "Currency", strSalesOrderNS, "US$")
             .WriteEndElement()
-            .WriteStartElement("nwso", "Shipment", strOrderID)
-            .WriteElementString("nwso", "FOB", strOrderID, "Redmond, WA")
-            .WriteElementString("nwso", "Shipper", strOrderID, xrd.GetString(20))
-            .WriteElementString("nwso", "EstimatedFreight", strOrderID, xrd.GetDecimal(21).ToString("#0.00"))
+            .WriteStartElement("nwso", "Shipment", strSalesOrderNS)
+            .WriteElementString("nwso", "FOB", strSalesOrderNS, "Redmond, WA")
+            .WriteElementString("nwso", "Shipper", strSalesOrderNS, xrd.GetString(20))
+            .WriteElementString("nwso", "EstimatedFreight", strSalesOrderNS, xrd.GetDecimal(21).ToString("#0.00"))
             .WriteEndElement()
-            .WriteStartElement("nwbt", "BillTo", strBillToID)
-            .WriteElementString("nwbt", "Name", strBillToID, xrd.GetString(2))
-            .WriteElementString("nwbt", "Address", strBillToID, xrd.GetString(5))
-            .WriteElementString("nwbt", "City", strBillToID, xrd.GetString(6))
+            .WriteStartElement("nwbt", "BillTo", strBillToNS)
+            .WriteElementString("nwbt", "Name", strBillToNS, xrd.GetString(2))
+            .WriteElementString("nwbt", "Address", strBillToNS, xrd.GetString(5))
+            .WriteElementString("nwbt", "City", strBillToNS, xrd.GetString(6))
             ' A NULL region or postal code becomes an empty element here, whereas OrderXML1 omits
             ' it.
             If xrd.IsDBNull(7) Then
-                .WriteElementString("nwbt", "Region", strBillToID, "")
+                .WriteElementString("nwbt", "Region", strBillToNS, "")
             Else
-                .WriteElementString("nwbt", "Region", strBillToID, xrd.GetString(7))
+                .WriteElementString("nwbt", "Region", strBillToNS, xrd.GetString(7))
             End If
             If xrd.IsDBNull(8) Then
-                .WriteElementString("nwbt", "PostalCode", strBillToID, "")
+                .WriteElementString("nwbt", "PostalCode", strBillToNS, "")
             Else
-                .WriteElementString("nwbt", "PostalCode", strBillToID, xrd.GetString(8))
+                .WriteElementString("nwbt", "PostalCode", strBillToNS, xrd.GetString(8))
             End If
-            .WriteElementString("nwbt", "Country", strBillToID, xrd.GetString(9))
-            .WriteStartElement("nwbt", "Buyer", strBillToID)
-            .WriteElementString("nwbt", "Name", strBillToID, xrd.GetString(3))
-            .WriteElementString("nwbt", "Title", strBillToID, xrd.GetString(4))
-            .WriteElementString("nwbt", "Phone", strBillToID, xrd.GetString(10))
+            .WriteElementString("nwbt", "Country", strBillToNS, xrd.GetString(9))
+            .WriteStartElement("nwbt", "Buyer", strBillToNS)
+            .WriteElementString("nwbt", "Name", strBillToNS, xrd.GetString(3))
+            .WriteElementString("nwbt", "Title", strBillToNS, xrd.GetString(4))
+            .WriteElementString("nwbt", "Phone", strBillToNS, xrd.GetString(10))
             ' Create an e-mail address for the buyer
-            Dim strEmailGuid As String
+            Dim strEmail As String
             ' The buyer address is ContactName with spaces replaced by underscores, so "First
             ' Last" becomes "First_Last@" plus the fixed domain.
-            strEmailGuid = xrd.GetString(3)
-            strEmailGuid = Replace(strEmailGuid, " ", "_") & "@mail.msn.com"
-            .WriteElementString("nwbt", "EMail", strBillToID, strEmailGuid)
+            strEmail = xrd.GetString(3)
+            strEmail = Replace(strEmail, " ", "_") & "@mail.msn.com"
+            .WriteElementString("nwbt", "EMail", strBillToNS, strEmail)
             ' The digits of the current tick count from position 12 on, so the value differs
             ' between runs.
-            .WriteElementString("nwbt", "PurchaseOrder", strBillToID, _
+            .WriteElementString("nwbt", "PurchaseOrder", strBillToNS, _
                 Now.Ticks.ToString.Substring(12))
             .WriteEndElement()
             .WriteEndElement()
-            .WriteStartElement("nwsc", "SalesContact", strSalesContactID)
+            .WriteStartElement("nwsc", "SalesContact", strSalesContactNS)
             Dim strFullName As String
-            strFullName = xrd.GetString(12) & " " & xrd.GetString(13).ToString
-            .WriteElementString("nwsc", "Name", strSalesContactID, strFullName)
-            .WriteElementString("nwsc", "Title", strSalesContactID, xrd.GetString(14))
+            strFullName = xrd.GetString(12) & " " & xrd.GetString(13)
+            .WriteElementString("nwsc", "Name", strSalesContactNS, strFullName)
+            .WriteElementString("nwsc", "Title", strSalesContactNS, xrd.GetString(14))
             Dim strPhoneExt As String
             strPhoneExt = "(925) 555-8081 X" & xrd.GetString(15)
-            .WriteElementString("nwsc", "Phone", strSalesContactID, strPhoneExt)
+            .WriteElementString("nwsc", "Phone", strSalesContactNS, strPhoneExt)
             ' The first letter of FirstName followed by LastName, both lower case: "Ann" and "Lee"
             ' give "alee@". An empty FirstName makes Substring throw.
-            strEmailGuid = xrd.GetString(12).ToString.Substring(0, 1).ToLower & _
+            strEmail = xrd.GetString(12).Substring(0, 1).ToLower & _
                 xrd.GetString(13).ToLower & "@northwind.com"
-            .WriteElementString("nwsc", "EMail", strSalesContactID, strEmailGuid)
+            .WriteElementString("nwsc", "EMail", strSalesContactNS, strEmail)
             .WriteEndElement()
-            .WriteStartElement("nwso", "OrderDates", strOrderID)
-            .WriteElementString("nwso", "OrderDate", strOrderID, _
+            .WriteStartElement("nwso", "OrderDates", strSalesOrderNS)
+            .WriteElementString("nwso", "OrderDate", strSalesOrderNS, _
                 xrd.GetDateTime(16).ToUniversalTime.ToString("yyyy-MM-ddTHH:mm:ssZ"))
-            .WriteElementString("nwso", "RequiredDate", strOrderID, _
+            .WriteElementString("nwso", "RequiredDate", strSalesOrderNS, _
                 xrd.GetDateTime(17).ToUniversalTime.ToString("yyyy-MM-ddTHH:mm:ssZ"))
             .WriteEndElement()
-            .WriteStartElement("nwst", "ShipTo", strShipTo)
-            .WriteElementString("nwst", "Name", strShipTo, xrd.GetString(22))
-            .WriteElementString("nwst", "Address", strShipTo, xrd.GetString(23))
-            .WriteElementString("nwst", "City", strShipTo, xrd.GetString(24))
+            .WriteStartElement("nwst", "ShipTo", strShipToNS)
+            .WriteElementString("nwst", "Name", strShipToNS, xrd.GetString(22))
+            .WriteElementString("nwst", "Address", strShipToNS, xrd.GetString(23))
+            .WriteElementString("nwst", "City", strShipToNS, xrd.GetString(24))
             If xrd.IsDBNull(25) Then
-                .WriteElementString("nwst", "Region", strShipTo, "")
+                .WriteElementString("nwst", "Region", strShipToNS, "")
             Else
-                .WriteElementString("nwst", "Region", strShipTo, xrd.GetString(25))
+                .WriteElementString("nwst", "Region", strShipToNS, xrd.GetString(25))
             End If
             If xrd.IsDBNull(26) Then
-                .WriteElementString("nwst", "PostalCode", strShipTo, "")
+                .WriteElementString("nwst", "PostalCode", strShipToNS, "")
             Else
-                .WriteElementString("nwst", "PostalCode", strShipTo, xrd.GetString(26))
+                .WriteElementString("nwst", "PostalCode", strShipToNS, xrd.GetString(26))
             End If
-            .WriteElementString("nwst", "Country", strShipTo, xrd.GetString(27))
+            .WriteElementString("nwst", "Country", strShipToNS, xrd.GetString(27))
             .WriteEndElement()
-            .WriteStartElement("nwso", "LineItems", strOrderID)
+            .WriteStartElement("nwso", "LineItems", strSalesOrderNS)
         End With
 
         ' The OrderID comes from an Int32 column, so concatenating it adds no quotes that need
@@ -1135,16 +1119,8 @@ Public Class XQuery
             & "WHERE d.OrderID = " & CStr(xrd.GetInt32(0)) _
             & " AND p.ProductID = d.ProductID"
 
-        Dim lineItemRdr As SqlDataReader = Nothing
-        Try
-            With cmNwind
-                .CommandText = strSQL
-                lineItemRdr = cmNwind.ExecuteReader()
-            End With
-        Catch xe As Exception
-            If lineItemRdr IsNot Nothing AndAlso lineItemRdr.IsClosed = False Then lineItemRdr.Close()
-            Throw
-        End Try
+        cmNwind.CommandText = strSQL
+        Dim lineItemRdr As SqlDataReader = cmNwind.ExecuteReader()
 
         With lineItemRdr
             ' An order without detail rows returns an empty string and discards the partly written
@@ -1153,28 +1129,28 @@ Public Class XQuery
                 ' Write all line item rows
                 Do While .Read()
                     intTotalLineItems += 1
-                    xw.WriteStartElement("nwso", "LineItem", strOrderID)
-                    xw.WriteAttributeString("nwso", "OrderID", strOrderID, xrd.GetInt32(0).ToString())
-                    xw.WriteAttributeString("nwso", "ProductID", strOrderID, .GetInt32(0).ToString())
-                    xw.WriteAttributeString("nwso", "ItemID", strOrderID, intTotalLineItems.ToString)
-                    xw.WriteElementString("nwso", "ItemNumber", strOrderID, intTotalLineItems.ToString)
-                    xw.WriteElementString("nwso", "Ordered", strOrderID, .GetInt16(3).ToString)
-                    xw.WriteElementString("nwso", "SKU", strOrderID, .GetInt32(0).ToString)
-                    xw.WriteElementString("nwso", "Product", strOrderID, .GetString(1))
-                    xw.WriteElementString("nwso", "Package", strOrderID, .GetString(2))
-                    xw.WriteElementString("nwso", "ListPrice", strOrderID, .GetDecimal(4).ToString("#0.00"))
+                    xw.WriteStartElement("nwso", "LineItem", strSalesOrderNS)
+                    xw.WriteAttributeString("nwso", "OrderID", strSalesOrderNS, xrd.GetInt32(0).ToString())
+                    xw.WriteAttributeString("nwso", "ProductID", strSalesOrderNS, .GetInt32(0).ToString())
+                    xw.WriteAttributeString("nwso", "ItemID", strSalesOrderNS, intTotalLineItems.ToString)
+                    xw.WriteElementString("nwso", "ItemNumber", strSalesOrderNS, intTotalLineItems.ToString)
+                    xw.WriteElementString("nwso", "Ordered", strSalesOrderNS, .GetInt16(3).ToString)
+                    xw.WriteElementString("nwso", "SKU", strSalesOrderNS, .GetInt32(0).ToString)
+                    xw.WriteElementString("nwso", "Product", strSalesOrderNS, .GetString(1))
+                    xw.WriteElementString("nwso", "Package", strSalesOrderNS, .GetString(2))
+                    xw.WriteElementString("nwso", "ListPrice", strSalesOrderNS, .GetDecimal(4).ToString("#0.00"))
                     ' Calculate and write the extended price
                     Dim decDiscount As Decimal = CDec(.GetValue(5))
-                    xw.WriteElementString("nwso", "Discount", strOrderID, _
+                    xw.WriteElementString("nwso", "Discount", strSalesOrderNS, _
                         (100 * CDec(.GetValue(5))).ToString("#0.0"))
                     Dim decExtended As Decimal
                     ' Example: 10 × 14.00 × (1 − 0.2) = 112.00.
-                    decExtended = (CDec(.GetInt16(3)) * .GetDecimal(4)) _
+                    decExtended = (.GetInt16(3) * .GetDecimal(4)) _
                         * (1 - decDiscount)
-                    xw.WriteElementString("nwso", "Extended", strOrderID, decExtended.ToString("0.00"))
+                    xw.WriteElementString("nwso", "Extended", strSalesOrderNS, decExtended.ToString("0.00"))
                     xw.WriteEndElement()
                     intItemsOrdered += .GetInt16(3)
-                    decTotalValue += decExtended
+                    decSubTotal += decExtended
                 Loop
                 .Close()
             Else
@@ -1186,14 +1162,14 @@ Public Class XQuery
         ' Closes LineItems and then writes Summary. The final WriteEndElement closes SalesOrder.
         With xw
             .WriteEndElement()
-            .WriteStartElement("nwso", "Summary", strOrderID)
-            .WriteElementString("nwso", "ItemsOrdered", strOrderID, intItemsOrdered.ToString)
-            .WriteElementString("nwso", "Subtotal", strOrderID, decTotalValue.ToString("0.00"))
-            .WriteElementString("nwso", "EstimatedFreight", strOrderID, xrd.GetDecimal(21).ToString("0.00"))
-            Dim decCheckFreight As Decimal
+            .WriteStartElement("nwso", "Summary", strSalesOrderNS)
+            .WriteElementString("nwso", "ItemsOrdered", strSalesOrderNS, intItemsOrdered.ToString)
+            .WriteElementString("nwso", "Subtotal", strSalesOrderNS, decSubTotal.ToString("0.00"))
+            .WriteElementString("nwso", "EstimatedFreight", strSalesOrderNS, xrd.GetDecimal(21).ToString("0.00"))
+            Dim decTotal As Decimal
             ' The total is the line subtotal plus freight, e.g. 112.00 + 32.38 = 144.38.
-            decCheckFreight = decTotalValue + xrd.GetDecimal(21)
-            .WriteElementString("nwso", "Total", strOrderID, decCheckFreight.ToString("0.00"))
+            decTotal = decSubTotal + xrd.GetDecimal(21)
+            .WriteElementString("nwso", "Total", strSalesOrderNS, decTotal.ToString("0.00"))
             .WriteEndElement()
             .WriteEndElement()
             .Flush()
@@ -1280,7 +1256,6 @@ Public Class XQuery
             Me.Cursor = Cursors.WaitCursor
             txtOrderSQL.Text = ""
             txtOrdersXQResult.Text = ""
-            Dim strResult As String = Nothing
             Dim strTableName As String
             strTableName = "Orders"
             ' When checked, the column is rebuilt as typed and emptied; when cleared, it is
@@ -1288,10 +1263,9 @@ Public Class XQuery
             If chkOrderXML1Schema.Checked Then
                 ' Return CREATE statement, read and display schema
                 txtOrderSQL.Text = CreateXmlSchemaCollection(strTableName, "OrderXML1")
-                ' strResult is Nothing here, so the name is OrderXML1SchemaColl. An empty
-                ' namespace reads the whole collection unfiltered.
-                txtOrdersXQResult.Text = ReadXmlSchemaCollection(strResult & _
-                    "OrderXML1", "") & ControlChars.NewLine
+                ' An empty namespace reads the whole collection unfiltered.
+                txtOrdersXQResult.Text = ReadXmlSchemaCollection("OrderXML1", "") & _
+                    ControlChars.NewLine
             Else
                 txtOrderSQL.Text = DropXmlSchemaCollection(strTableName, "OrderXML1")
             End If
@@ -1376,7 +1350,6 @@ Public Class XQuery
         Dim xrd As XmlReader
         Dim strFile As String
         Dim strSelect As String
-        Dim strLine As String
         Try
             strSelect = "SELECT xml_schema_namespace(N'dbo',N'" _
                 & strColName & "SchemaColl')"
@@ -1402,8 +1375,7 @@ Public Class XQuery
             End Using
             xrd.Close()
             If File.Exists(strFile) Then
-                strLine = File.ReadAllText(strFile)
-                Return strLine
+                Return File.ReadAllText(strFile)
             Else
                 Return strSelect & ControlChars.NewLine & " did not find a schema."
             End If
@@ -1490,8 +1462,7 @@ Public Class XQuery
             ' set before this box is checked.
             If chkOrderXML1Index.Checked Then
                 txtOrderSQL.Text = CreateOrderXMLIndexes(strTableName, "OrderXML1")
-                Dim strIdxResults As String = GetXMLIndexStats(strTableName, "OrderXML1")
-                txtOrdersXQResult.Text = strIdxResults
+                txtOrdersXQResult.Text = GetXMLIndexStats(strTableName, "OrderXML1")
                 ' An index shows no leaf statistics until the column holds content, hence the
                 ' note.
                 If txtOrdersXQResult.Text.Contains("pidx_OrderXML1") = False Then
@@ -1520,8 +1491,7 @@ Public Class XQuery
             strTableName = "Orders"
             If chkOrderXML2Index.Checked Then
                 txtOrderSQL.Text = CreateOrderXMLIndexes(strTableName, "OrderXML2")
-                Dim strIdxStats As String = GetXMLIndexStats(strTableName, "OrdersXML2")
-                txtOrdersXQResult.Text = strIdxStats
+                txtOrdersXQResult.Text = GetXMLIndexStats(strTableName, "OrderXML2")
                 If txtOrdersXQResult.Text.Contains("pidx_OrderXML2") = False Then
                     txtOrdersXQResult.Text = txtOrdersXQResult.Text & _
                         "Index Name: ?idx_OrderXML2 stats won't appear " _
@@ -1608,7 +1578,6 @@ Public Class XQuery
             Dim strSQL As String
             strSQL = "SELECT * FROM sys.dm_db_index_physical_stats ('" _
                 & strTableName & "', '*' , DEFAULT, 'DETAILED')"
-            Dim strTestIndexStats As String = strSQL
             Dim strResults As String = Nothing
             cmNwind.CommandText = strSQL
             cnNwind.Open()
@@ -1782,8 +1751,8 @@ Public Class XQuery
 
     ' Checks that both xml columns hold documents and offers to fill them
     Private Sub TestOrderXMLDocuments()
-        Dim intXml1ID As Integer
-        Dim intXml2ID As Integer
+        Dim intXml1Rows As Integer
+        Dim intXml2Rows As Integer
         Dim strSQL As String = Nothing
         My.Application.DoEvents()
         Try
@@ -1794,14 +1763,14 @@ Public Class XQuery
 
             ' Counts non-NULL values, so a column counts as empty only when no row holds a
             ' document.
-            intXml1ID = CInt(cmNwind.ExecuteScalar())
+            intXml1Rows = CInt(cmNwind.ExecuteScalar())
             strSQL = "SELECT COUNT(OrderID) " _
                 & "FROM Orders WHERE OrderXML2 IS NOT NULL"
             cmNwind.CommandText = strSQL
 
-            intXml2ID = CInt(cmNwind.ExecuteScalar())
+            intXml2Rows = CInt(cmNwind.ExecuteScalar())
             cnNwind.Close()
-            If intXml1ID = 0 Or intXml2ID = 0 Then
+            If intXml1Rows = 0 Or intXml2Rows = 0 Then
                 Dim strQuestion As String = _
                     "The OrderXML1 and/or OrderXML2 columns aren't " _
                     & "populated with XML documents, which are " _
@@ -1820,8 +1789,8 @@ Public Class XQuery
                 If MsgBox(strQuestion, MsgBoxStyle.OkCancel Or MsgBoxStyle.Question, _
                     "OrderXML Documents are Missing") = MsgBoxResult.Ok Then
                     ' Fill with the default settings
-                    If intXml1ID = 0 Then btnFillOrderXML1_Click(Nothing, Nothing)
-                    If intXml2ID = 0 Then btnFillOrderXML2_Click(Nothing, Nothing)
+                    If intXml1Rows = 0 Then btnFillOrderXML1_Click(Nothing, Nothing)
+                    If intXml2Rows = 0 Then btnFillOrderXML2_Click(Nothing, Nothing)
                     intXML1Start = CInt(alOrderIDs.Item(alOrderIDs.Count - 1)) + 1
                     intXML2Start = intXML1Start
                 End If
@@ -1840,7 +1809,7 @@ Public Class XQuery
         ByVal strRootName As String, _
         ByVal intMaxRows As Integer, _
         ByVal blnSqlXml As Boolean, _
-        ByVal blnOpenConn As Boolean, _
+        ByVal blnCloseConn As Boolean, _
         ByVal blnIsRandom As Boolean) As String
         ' Each row's first column must be xml. Every value is copied under one root element named
         ' by strRootName.
@@ -1887,8 +1856,6 @@ Public Class XQuery
                             xrd = sxml.CreateReader()
                             xrd.MoveToContent()
                             xw.WriteNode(xrd, False)
-                            Dim strValue As String
-                            strValue = .GetValue(0).ToString
                             If blnIsRandom = False Then
                                 ' Progress and DoEvents run every 50 rows; blnIsRandom suppresses
                                 ' both.
@@ -1907,9 +1874,8 @@ Public Class XQuery
                         ' replaces the output as plain text, and the count becomes 1.
                         If ex.Message.Contains("Specified cast") Then
                             xw.Close()
-                            Dim obj As Object = .GetValue(0)
                             sbXML.Length = 0
-                            sbXML.Append(obj.ToString)
+                            sbXML.Append(.GetValue(0).ToString)
                             intRows = 1
                         Else
                             Throw
@@ -1941,11 +1907,11 @@ Public Class XQuery
                 End If
                 txtRowsPerSec.Text = (dblKBytes / dblTime).ToString("#0.0")
             Else
-                txtRows.Text = CStr(intRows.ToString("#,##0"))
+                txtRows.Text = intRows.ToString("#,##0")
                 txtRowsPerSec.Text = (intRows / dblTime).ToString("#,##0.00")
             End If
             If reader.IsClosed = False Then reader.Close()
-            If blnOpenConn Then cnNwind.Close()
+            If blnCloseConn Then cnNwind.Close()
             ' Output is capped at 1,000,000 characters.
             If sbXML.Length > 1000000 Then sbXML.Length = 1000000
             Return sbXML.ToString
